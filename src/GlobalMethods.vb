@@ -1090,7 +1090,7 @@ Public Module GlobalMethods
             mi = tm.Substring(tm.IndexOf(":") + 1, tm.Length - (tm.IndexOf(":") + 1))
             se = "00"
         Else
-            hr = "12" : mi = "00"
+            hr = "12" : mi = "00" : se = "00"
         End If
 
         ' An "A" in either case selects AM and is checked before "P". With neither letter, no
@@ -2430,7 +2430,7 @@ Public Module GlobalMethods
         Return result
     End Function
 
-    Public Function CutLastWord(S As String, Remainder As String) As String
+    Public Function CutLastWord(S As String, ByRef Remainder As String) As String
 
         Dim iSpace As Integer, I As Integer
 
@@ -2459,7 +2459,7 @@ Public Module GlobalMethods
     End Function
 
     'Parses a string of City, State Zip format into City, State, and Zip and makes sure that the State and City don't contain commas.
-    Public Sub ParseCSZ(S As String, City As String, State As String, Zip As String)
+    Public Sub ParseCSZ(S As String, ByRef City As String, ByRef State As String, ByRef Zip As String)
         Dim pComma As Integer
 
         pComma = InStr(S, ",")

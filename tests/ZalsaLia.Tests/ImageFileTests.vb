@@ -1,0 +1,20 @@
+Public Class ImageFileTests
+
+    <Fact>
+    Public Sub ImageFilesAreNamedAndCopiedWithoutOverwriting()
+        Assert.Equal("12345-0007.tif", NameImageFile("12345", 7))
+        Assert.Equal("12345-12345.tif", NameImageFile("12345", 12345))
+
+        Dim folder As String = NewFolder()
+        Dim source As String = Path.Combine(folder, "old.tif")
+        Dim target As String = Path.Combine(folder, "new.tif")
+        File.WriteAllText(source, "first")
+        StoreHistoricalIndexImage(source, target, CopyOrMoveImage.Move)
+        Assert.Equal("first", File.ReadAllText(target))
+        Assert.True(File.Exists(source))
+
+        File.WriteAllText(source, "second")
+        StoreHistoricalIndexImage(source, target, CopyOrMoveImage.CopyOverwrite)
+        Assert.Equal("first", File.ReadAllText(target))
+    End Sub
+End Class
