@@ -1629,9 +1629,9 @@ Public Module GlobalMethods
         sSql = "SELECT TOP 1 RecordDateTime FROM Documents ORDER BY RecordDateTime"
         cmd.CommandText = sSql
         sEarliestDocDate = cmd.ExecuteScalar
-        sEarliestDocDate = DateValue(sEarliestDocDate).ToShortDateString() & " " & TimeValue(sEarliestDocDate).ToLongTimeString
 
         If Not String.IsNullOrEmpty(sEarliestDocDate) Then
+            sEarliestDocDate = DateValue(sEarliestDocDate).ToShortDateString() & " " & TimeValue(sEarliestDocDate).ToLongTimeString
             WriteReportEntry(w & ": " & sEarliestDocDate)
             WriteConversionLog(0, String.Empty, String.Empty, sEarliestDocDate, String.Empty, String.Empty, w, GlobalMethods.ConversionSections.Documents.ToString(), GlobalMethods.EventType.Record_Balancing.ToString().Replace("_", " "))
         End If
@@ -1644,9 +1644,9 @@ Public Module GlobalMethods
         sSql = "SELECT TOP 1 RecordDateTime FROM Documents ORDER BY RecordDateTime DESC"
         cmd.CommandText = sSql
         sLatestDocDate = cmd.ExecuteScalar
-        sLatestDocDate = DateValue(sLatestDocDate).ToShortDateString() & " " & TimeValue(sLatestDocDate).ToLongTimeString
 
         If Not String.IsNullOrEmpty(sLatestDocDate) Then
+            sLatestDocDate = DateValue(sLatestDocDate).ToShortDateString() & " " & TimeValue(sLatestDocDate).ToLongTimeString
             WriteReportEntry(w & ":  " & sLatestDocDate & vbNewLine)
             WriteConversionLog(0, String.Empty, String.Empty, sLatestDocDate, String.Empty, String.Empty, w, GlobalMethods.ConversionSections.Documents.ToString(), GlobalMethods.EventType.Record_Balancing.ToString().Replace("_", " "))
         End If

@@ -1,4 +1,5 @@
 Public Class ImageFileTests
+    Inherits ZalsaLiaTest
 
     <Fact>
     Public Sub ImageFilesAreNamedAndCopiedWithoutOverwriting()

@@ -1,4 +1,5 @@
 Public Class MainWindowTests
+    Inherits ZalsaLiaTest
 
     <Fact>
     Public Sub MainWindowOpensWithItsFieldsAndOneButtonPerReport()

@@ -1,4 +1,5 @@
 Public Class ParseTests
+    Inherits ZalsaLiaTest
 
     <Fact>
     Public Sub LegacyDatesAreCleanedAndParsed()

@@ -1,4 +1,5 @@
 Public Class SourceRowsTests
+    Inherits ZalsaLiaTest
 
     <Fact>
     Public Sub LegacyRowsAreReadThroughOdbc()

@@ -1,4 +1,5 @@
 Public Class ValidatorTests
+    Inherits ZalsaLiaTest
 
     <Fact>
     Public Sub DocumentsValidatorBuildsTheDocumentAndItsInstrumentLinkAndLogsTruncation()
