@@ -283,8 +283,9 @@ Public Module GlobalMethods
     ''' <remarks></remarks>
     Public ReadOnly Property SharedConnection As OleDb.OleDbConnection
         Get
-            If Not String.IsNullOrEmpty(sSvr) AndAlso Not String.IsNullOrEmpty(sDb) Then
-                ' The connection string is rebuilt from SQL_CONSTR on every read by filling in the
+            If Not String.IsNullOrEmpty(sSvr) AndAlso Not String.IsNullOrEmpty(sDb) AndAlso _sharedConnection.State = ConnectionState.Closed Then
+                ' The connection string is rebuilt from SQL_CONSTR on every read while the connection
+                ' is closed (an open one refuses a new string) by filling in the
                 ' [database] and [server] placeholders. sSvr and sDb were read from the form once,
                 ' when the module's fields were initialised, so later edits to those text boxes
                 ' are not seen here.

@@ -23,4 +23,21 @@ Public Class SourceRowsTests
             End Using
         End Using
     End Sub
+
+    <Fact>
+    Public Sub RowsAreReadThroughOleDb()
+        Using d As New Destination
+            d.Execute("INSERT INTO Documents (DocNumber, Notes) VALUES (' 2020-1 ', NULL)")
+            Dim con As New OleDb.OleDbConnection With {.ConnectionString = Replace(Replace(SQL_CONSTR, "[database]", "dest"), "[server]", d.Server)}
+            Dim cmd As New OleDb.OleDbCommand With {.Connection = con, .CommandText = "SELECT DocNumber, Notes FROM Documents"}
+            Assert.Equal(1, getDataTable(cmd).Rows.Count)
+
+            con.Open()
+            Dim reader As OleDb.OleDbDataReader = cmd.ExecuteReader()
+            Assert.True(reader.Read())
+            Assert.Equal("2020-1", GetDataField(reader, "DocNumber"))
+            Assert.Equal("", GetDataField(reader, "Notes"))
+            con.Close()
+        End Using
+    End Sub
 End Class
