@@ -73,7 +73,7 @@ Public NotInheritable Class DataController
         End Sub
     End Class
 
-    Public Class Legals
+    Public Class legals
         Public Shared Sub StoreLegal(l As Domain.Legal)
             Insert("Legals", New Dictionary(Of String, Object) From {
                 {"Block", l.Block}, {"Lot", l.Lot}, {"Twp", l.Twp}, {"Rge", l.Rge}, {"Sec", l.Sec}, {"Legal", l.Legal},
@@ -93,7 +93,7 @@ Public NotInheritable Class DataController
         End Sub
     End Class
 
-    Public Class ReceiptItem
+    Public Class receiptitem
         Public Shared Sub StoreReceiptItems(items As List(Of Domain.ReceiptItem))
             For Each r As Domain.ReceiptItem In items
                 Insert("ReceiptItems", New Dictionary(Of String, Object) From {
@@ -102,7 +102,7 @@ Public NotInheritable Class DataController
         End Sub
     End Class
 
-    Public Class Transaction
+    Public Class transaction
         Public Shared Sub StoreTransactions(transactions As List(Of Domain.Transaction))
             For Each t As Domain.Transaction In transactions
                 Insert("Transactions", New Dictionary(Of String, Object) From {
