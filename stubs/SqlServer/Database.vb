@@ -129,9 +129,13 @@ Public Class Database
 
     ''' <summary>
     ''' The T-SQL that SQLite reads otherwise: TOP n, DATEPART(YEAR, x), IDENT_CURRENT('T'),
-    ''' information_schema.tables, INT IDENTITY(1,1) and (MAX) lengths.
+    ''' information_schema.tables, INT IDENTITY(1,1) and (MAX) lengths; the character columns of a
+    ''' new table compare without regard to case, as under SQL Server's default collation.
     ''' </summary>
     Private Function Translate(sql As String) As String
+        If Regex.IsMatch(sql, "\bCREATE\s+TABLE\b", RegexOptions.IgnoreCase) Then
+            sql = Regex.Replace(sql, "\b(N?(VAR)?CHAR|N?TEXT)\b(\s*\(\s*(\d+|MAX)\s*\))?", "$0 COLLATE NOCASE", RegexOptions.IgnoreCase)
+        End If
         Dim top As Match = Regex.Match(sql, "^\s*SELECT\s+TOP\s*\(?\s*(\d+)\s*\)?", RegexOptions.IgnoreCase)
         If top.Success Then sql = "SELECT " & sql.Substring(top.Length) & " LIMIT " & top.Groups(1).Value
         sql = Regex.Replace(sql, "DATEPART\s*\(\s*\[?(year|yyyy|yy)\]?\s*,\s*([^()]+?)\s*\)", "CAST(strftime('%Y', $2) AS INTEGER)", RegexOptions.IgnoreCase)

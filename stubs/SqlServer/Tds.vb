@@ -1,5 +1,6 @@
 ' Part of the SQL Server stand-in: the TDS 7.4 side. PRELOGIN without encryption; LOGIN7 with SSPI
-' (NTLM inside SPNEGO) or a SQL login, letting anyone in; SQL batches; RPC sp_executesql; attention.
+' (NTLM inside SPNEGO) or a SQL login, letting anyone in; SQL batches; RPC sp_executesql; attention;
+' begin, commit and rollback of a transaction.
 Imports System.Net.Sockets
 Imports System.Text.RegularExpressions
 
@@ -9,6 +10,8 @@ Public Class TdsSession
     Private ReadOnly db As Database
     Private packetSize As Integer = 4096
     Private database As String = "master"
+    Private transaction As Byte()
+    Private Shared lastTransaction As Long
 
     Public Sub New(client As TcpClient, db As Database)
         Me.client = client
@@ -31,6 +34,7 @@ Public Class TdsSession
                     Case &H1 : WriteResults(db.Execute(Encoding.Unicode.GetString(payload, HeadersLength(payload), payload.Length - HeadersLength(payload)), New Dictionary(Of String, Object)), reply)
                     Case &H3 : Rpc(payload, reply)
                     Case &H6 : reply.Done(&H20, 0, 0)
+                    Case &HE : TransactionRequest(payload, reply)
                     Case Else : reply.ErrorMessage("Unsupported TDS packet type " & type) : reply.Done(2, 0, 0)
                 End Select
                 Send(reply.ToArray())
@@ -39,6 +43,7 @@ Public Class TdsSession
         Catch ex As Exception
             Console.Error.WriteLine(ex)
         Finally
+            If transaction IsNot Nothing Then db.Execute("ROLLBACK", New Dictionary(Of String, Object))
             client.Close()
         End Try
     End Sub
@@ -117,6 +122,29 @@ Public Class TdsSession
         reply.EnvChange(1, Tokens.BVarChar(database), Tokens.BVarChar("master"))
         reply.EnvChange(7, New Byte() {&H9, &H4, &HD0, &H0, &H34}, New Byte() {})
         reply.EnvChange(4, Tokens.BVarChar(packetSize.ToString()), Tokens.BVarChar("4096"))
+        reply.Done(0, 0, 0)
+    End Sub
+
+    ''' <summary>
+    ''' A transaction manager request: begin (5), commit (7) or rollback (8) hands on to SQLite, and
+    ''' the ENVCHANGE gives the new transaction descriptor or ends it.
+    ''' </summary>
+    Private Sub TransactionRequest(payload As Byte(), reply As Tokens)
+        Dim request As Integer = BitConverter.ToUInt16(payload, HeadersLength(payload))
+        Dim statement As String = If(request = 5, "BEGIN", If(request = 7, "COMMIT", If(request = 8, "ROLLBACK", Nothing)))
+        Dim failed As String = If(statement Is Nothing, "Unsupported transaction request " & request, db.Execute(statement, New Dictionary(Of String, Object))(0).ErrorMessage)
+        If failed IsNot Nothing Then
+            reply.ErrorMessage(failed)
+            reply.Done(2, 0, 0)
+            Return
+        End If
+        If request = 5 Then
+            transaction = BitConverter.GetBytes(Threading.Interlocked.Increment(lastTransaction))
+            reply.EnvChange(8, transaction, New Byte() {})
+        Else
+            reply.EnvChange(CByte(If(request = 7, 9, 10)), New Byte() {}, If(transaction, New Byte() {}))
+            transaction = Nothing
+        End If
         reply.Done(0, 0, 0)
     End Sub
 
@@ -260,8 +288,9 @@ Public Class Tokens
     End Sub
 
     Public Sub EnvChange(type As Byte, newValue As Byte(), oldValue As Byte())
-        Dim lengths As Byte() = If(type = 7 OrElse type = 18, {CByte(newValue.Length)}, New Byte() {})
-        Dim oldLength As Byte() = If(type = 7 OrElse type = 18, {CByte(oldValue.Length)}, New Byte() {})
+        Dim binary As Boolean = type = 7 OrElse (type >= 8 AndAlso type <= 10) OrElse type = 18
+        Dim lengths As Byte() = If(binary, {CByte(newValue.Length)}, New Byte() {})
+        Dim oldLength As Byte() = If(binary, {CByte(oldValue.Length)}, New Byte() {})
         WriteToken(&HE3, {type}.Concat(lengths).Concat(newValue).Concat(oldLength).Concat(oldValue).ToArray())
     End Sub
 

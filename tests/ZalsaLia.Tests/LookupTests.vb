@@ -9,6 +9,8 @@ Public Class LookupTests
             Dim v As New DocumentsValidator
             v.setInstrumentName(d.Connection, "DEED", "", log)
             Assert.Equal(2, v.ValidateDocInstrument(1).InstrumentId)
+            v.setInstrumentName(d.Connection, "deed", "", log)
+            Assert.Equal(2, v.ValidateDocInstrument(1).InstrumentId)
             v.setInstrumentName(d.Connection, "NO SUCH", "", log)
             Assert.Equal(1, v.ValidateDocInstrument(1).InstrumentId)
             v.setInstrumentCode(d.Connection, "D", "", log)
@@ -59,6 +61,20 @@ Public Class LookupTests
             d.Execute("INSERT INTO Receipts (ReceiptNumber) VALUES ('R1')", "INSERT INTO Receipts (ReceiptNumber) VALUES ('R2')")
             Assert.Equal(2, GetNewRecordID(con, "Receipts"))
             Assert.Equal(0, GetNewRecordID(con, "ZipCodes"))
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub OptionSetInATransactionStaysOnlyWhenCommitted()
+        Using d As New Destination
+            Dim trans As SqlClient.SqlTransaction = d.Connection.BeginTransaction()
+            SetOption("LastRun", "x", d.Connection, trans)
+            trans.Commit()
+            trans = d.Connection.BeginTransaction()
+            SetOption("County", "y", d.Connection, trans)
+            trans.Rollback()
+            Assert.Equal("x", d.Scalar("SELECT OptionValue FROM Options WHERE OptionKey = 'LastRun'"))
+            Assert.Equal(1L, d.Scalar("SELECT COUNT(*) FROM Options"))
         End Using
     End Sub
 
