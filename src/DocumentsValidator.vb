@@ -65,7 +65,7 @@ Public Class DocumentsValidator
     Public Sub setDocumentDate(ByVal DocumentDate As Nullable(Of Date), ByVal value As String, ByVal d As String, ByVal l As List(Of ConversionStorage.Domain.ConversionLog))
         If IsNothing(DocumentDate) Then
             sDocDate = value
-            l.Add(New ConversionStorage.Domain.ConversionLog With {.DocNumber = String.Empty, .DocID = 0, .OriginalValue = String.Empty, .NewValue = String.Empty, .Exception = String.Empty, .InnerException = String.Empty, .Comment = String.Empty, .ConversionSection = String.Empty, .Type = String.Empty})
+            l.Add(New ConversionStorage.Domain.ConversionLog With {.DocNumber = sDocNumber, .DocID = 0, .OriginalValue = value, .NewValue = String.Empty, .Exception = String.Empty, .InnerException = String.Empty, .Comment = "Invalid Document Date", .ConversionSection = GlobalMethods.ConversionSections.Documents.ToString, .Type = GlobalMethods.EventType.Invalid_Entry.ToString})
         Else
             dtDocDate = DocumentDate
         End If
@@ -85,7 +85,7 @@ Public Class DocumentsValidator
             dtRecordDateTime = RecordDateTime
         Else
             ' A missing record date is stored as 1/1/1900, the same cutoff setDateReturned treats
-            ' as no date.
+            ' as no date, and Validate then gives Nothing.
             dtRecordDateTime = DateValue("1/1/1900")
         End If
     End Sub
@@ -315,8 +315,8 @@ Public Class DocumentsValidator
 
     Public Function Validate(ByVal l As List(Of ConversionStorage.Domain.ConversionLog)) As ConversionStorage.Domain.Document
 
-        'Only return the document object if its document number and record date are present.
-        If Not String.IsNullOrEmpty(sDocNumber) AndAlso Not IsNothing(dtRecordDateTime) Then
+        'Only return the document object if its document number and record date (after 1/1/1900) are present.
+        If Not String.IsNullOrEmpty(sDocNumber) AndAlso dtRecordDateTime > DateValue("1/1/1900") Then
             ' Fields never set keep their declared defaults: empty strings, zero, Nothing, and for
             ' DateCreated and DateModified the time this instance was constructed. CreatorID and
             ' LastModID are always written as 1, whatever setCreatorID stored.

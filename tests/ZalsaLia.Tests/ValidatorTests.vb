@@ -30,8 +30,11 @@ Public Class ValidatorTests
     End Sub
 
     <Fact>
-    Public Sub DocumentsValidatorGivesNothingWithoutADocNumberAndRejectsLongValues()
+    Public Sub DocumentsValidatorGivesNothingWithoutADocNumberOrRecordDateAndRejectsLongValues()
         Dim v As New DocumentsValidator
+        Assert.Null(v.Validate(New List(Of ConversionLog)))
+        v.setDocNumber("7")
+        v.setRecordDateTime(Nothing, "", "", New List(Of ConversionLog))
         Assert.Null(v.Validate(New List(Of ConversionLog)))
         Assert.Throws(Of ArgumentOutOfRangeException)(Sub() v.setDocNumber(New String("1"c, 21)))
         Assert.Throws(Of ArgumentOutOfRangeException)(Sub() v.setReturnState("TEX"))
@@ -47,13 +50,12 @@ Public Class ValidatorTests
         v.setNotes("A", "", log)
         v.setNotes("B", "", log)
         v.setCreatorID("12", "", "", log)
-        v.setRecordDateTime(Nothing, "", "", log)
+        v.setRecordDateTime(#1/2/2020#, "", "", log)
 
         Dim doc As Document = v.Validate(log)
         Assert.Equal("", doc.ReturnZip)
         Assert.Null(doc.DateReturned)
         Assert.Equal("A" & Environment.NewLine & "B", doc.Notes)
-        Assert.Equal(#1/1/1900#, doc.RecDateTime)
         Assert.Empty(log)
     End Sub
 
