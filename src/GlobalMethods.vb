@@ -1065,8 +1065,8 @@ Public Module GlobalMethods
         'Ex: 20181028
         If dt.Length = 8 AndAlso Not dt.Contains("/") Then
             ' Eight characters without a slash are read as YYYYMMDD, and ten characters with a
-            ' slash as MM/DD/YYYY. Any other date text leaves the year empty, and no date is
-            ' built.
+            ' slash as MM/DD/YYYY. Any other date text leaves the year empty, no date is built
+            ' and Nothing (1/1/0001) is returned.
             y = dt.Substring(0, 4)
             m = dt.Substring(4, 2)
             d = dt.Substring(6, 2)
@@ -1110,7 +1110,7 @@ Public Module GlobalMethods
             newDt = CDate(retVal)
         End If
 
-        Return newDt
+        Return newDt.GetValueOrDefault()
     End Function
 
     Public Function FormatDateFromString(d As String) As Date
@@ -1629,7 +1629,7 @@ Public Module GlobalMethods
         w = "First Recorded document date and time"
         sSql = "SELECT TOP 1 RecordDateTime FROM Documents ORDER BY RecordDateTime"
         cmd.CommandText = sSql
-        sEarliestDocDate = cmd.ExecuteScalar
+        sEarliestDocDate = cmd.ExecuteScalar & ""
 
         If Not String.IsNullOrEmpty(sEarliestDocDate) Then
             sEarliestDocDate = DateValue(sEarliestDocDate).ToShortDateString() & " " & TimeValue(sEarliestDocDate).ToLongTimeString
@@ -1644,7 +1644,7 @@ Public Module GlobalMethods
         w = "Last Recorded document date and time"
         sSql = "SELECT TOP 1 RecordDateTime FROM Documents ORDER BY RecordDateTime DESC"
         cmd.CommandText = sSql
-        sLatestDocDate = cmd.ExecuteScalar
+        sLatestDocDate = cmd.ExecuteScalar & ""
 
         If Not String.IsNullOrEmpty(sLatestDocDate) Then
             sLatestDocDate = DateValue(sLatestDocDate).ToShortDateString() & " " & TimeValue(sLatestDocDate).ToLongTimeString
@@ -1897,7 +1897,7 @@ Public Module GlobalMethods
             WriteReportEntry("Year     Total Records")
 
             For Each row As Object In sloppyData.Rows
-                Dim Year As String = row("Year")
+                Dim Year As String = row("Year") & ""
                 Dim yearCount As String = Val(row("DocCount") & "").ToString()
                 yearCount = yearCount.PadLeft(12, " ")
                 WriteConversionLog(0, String.Empty, Year, Trim(yearCount), String.Empty, String.Empty, w, GlobalMethods.ConversionSections.Documents.ToString(), GlobalMethods.EventType.Record_Balancing.ToString().Replace("_", " "))
@@ -1936,7 +1936,7 @@ Public Module GlobalMethods
             WriteReportEntry("Year     Total Records    Docs w/ Images    Docs w/o Images    Total Images")
 
             For Each row As Object In sloppyData.Rows
-                Dim Year As String = row("Year")
+                Dim Year As String = row("Year") & ""
                 Dim sYr As String = Val(row("ImageCount") & "").ToString()
                 ' Each year row runs three queries: documents with at least one image, documents
                 ' with none, and all documents for that year. The year is compared as a quoted

@@ -9,6 +9,7 @@ Public Class ParseTests
         Assert.Equal("", AutoFormatDate("13452020"))
         Assert.Equal(#10/28/2018 9:30:00 PM#, FormatDateTimeFromString("20181028", "0930", "P"))
         Assert.Equal(#10/28/2018 12:00:00 PM#, FormatDateTimeFromString("10/28/2018", "", ""))
+        Assert.Equal(Date.MinValue, FormatDateTimeFromString("", "", ""))
         Assert.Equal(#10/28/2018#, FormatDateFromString("20181028"))
         Assert.Equal(#10/28/1998#, FormatDateFromString("981028"))
         Assert.Equal("10/28/2018", FormatDateString("20181028"))

@@ -48,12 +48,19 @@ Public Class ReportTests
     End Sub
 
     <Fact>
-    Public Sub ConversionReportOnAnEmptyDatabaseWritesZeroCounts()
+    Public Sub ConversionReportOnAnEmptyDatabaseOrWithoutRecordDatesWritesTheCounts()
         Using d As New Destination
             Dim lines As String() = RunReport(d, MainForm.btnConversionReport, "BalancingReport.txt")
             Assert.Contains("Number of Index Records Converted: 0", lines)
             Assert.Contains("Total Images: 0", lines)
             Assert.DoesNotContain(lines, Function(l) l.StartsWith("First Recorded"))
+
+            d.Execute("INSERT INTO Documents (DocNumber) VALUES ('N-1')", "INSERT INTO Images (DocID, PageNumber) VALUES (1, 1)")
+            lines = RunReport(d, MainForm.btnConversionReport, "BalancingReport.txt")
+            Assert.Contains("Number of Index Records Converted: 1", lines)
+            Assert.DoesNotContain(lines, Function(l) l.StartsWith("Last Recorded"))
+            Assert.Contains("1".PadLeft(12), lines)
+            Assert.Contains("0".PadLeft(18) & "0".PadLeft(19) & "0".PadLeft(20) & "1".PadLeft(18), lines)
         End Using
     End Sub
 
