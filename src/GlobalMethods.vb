@@ -2196,7 +2196,7 @@ Public Module GlobalMethods
         Try
             DataController.Instruments.StoreInstrument(instrument)
         Catch ex As Exception
-
+            WriteConversionLog(0, String.Empty, String.Empty, String.Empty, ex.Message, If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString()), "Exception occurred writing instrument record", ConversionSections.Instruments.ToString(), "Exception")
         End Try
 
 
@@ -2213,7 +2213,7 @@ Public Module GlobalMethods
         Try
             IO.File.Copy(oldFile, newFile)
         Catch ex As Exception
-
+            WriteConversionLog(0, String.Empty, oldFile, newFile, ex.Message, If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString()), "Exception occurred copying historical index image", ConversionSections.HistoricalIndexImages.ToString(), EventType.Exception.ToString())
         End Try
     End Sub
 
@@ -2315,7 +2315,7 @@ Public Module GlobalMethods
         Try
             DataController.DocumentInstruments.StoreDocumentInstrument(docInst)
         Catch ex As Exception
-            WriteConversionLog(di.InstrumentId, String.Empty, String.Empty, String.Empty, ex.Message, If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString()), "Exception occurred writing DocInstrument record", ConversionSections.Documents.ToString(), "Exception")
+            WriteConversionLog(di.DocumentId, String.Empty, String.Empty, String.Empty, ex.Message, If(ex.InnerException Is Nothing, String.Empty, ex.InnerException.ToString()), "Exception occurred writing DocInstrument record", ConversionSections.Documents.ToString(), "Exception")
         End Try
     End Sub
 

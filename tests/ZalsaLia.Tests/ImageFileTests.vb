@@ -14,8 +14,11 @@ Public Class ImageFileTests
         Assert.Equal("first", File.ReadAllText(target))
         Assert.True(File.Exists(source))
 
-        File.WriteAllText(source, "second")
-        StoreHistoricalIndexImage(source, target, CopyOrMoveImage.CopyOverwrite)
-        Assert.Equal("first", File.ReadAllText(target))
+        ' The refused copy is logged to the destination's ConversionLog.
+        Using d As Destination = New Destination().Selected()
+            File.WriteAllText(source, "second")
+            StoreHistoricalIndexImage(source, target, CopyOrMoveImage.CopyOverwrite)
+            Assert.Equal("first", File.ReadAllText(target))
+        End Using
     End Sub
 End Class
