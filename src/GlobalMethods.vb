@@ -1208,7 +1208,8 @@ Public Module GlobalMethods
 
     ''' <summary>
     ''' mReportFile and mReportWriter are shared by all the report methods. Each report replaces
-    ''' them with its own file and closes them when it finishes.
+    ''' them with its own file and closes them when it finishes; after one that throws, the main
+    ''' window's RunReport closes them.
     ''' </summary>
     Friend mLogWriter As System.IO.StreamWriter
     Friend mLogFile As System.IO.FileStream

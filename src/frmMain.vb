@@ -33,6 +33,9 @@ Public Class frmMain
             End Using
         Catch ex As Exception
             MessageBox.Show(ex.Message, Text)
+        Finally
+            ' A report that failed part way leaves its file open; close it so the next run can write it.
+            If mReportWriter IsNot Nothing Then mReportWriter.Close()
         End Try
     End Sub
 
