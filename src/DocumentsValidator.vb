@@ -179,7 +179,7 @@ Public Class DocumentsValidator
         Else
             If Not String.IsNullOrEmpty(value) Then
                 If IsNumeric(value) Then
-                    dConsideration = Val("" & value & "")
+                    dConsideration = Val(value)
                 End If
             End If
         End If
@@ -229,7 +229,7 @@ Public Class DocumentsValidator
         ' A numeric string is converted through Val, so "12" becomes 12. A non-numeric value
         ' leaves the previous creator ID, 0 by default.
         If IsNumeric(CreatorID) Then
-            iCreatorID = Val("" & CreatorID & "")
+            iCreatorID = Val(CreatorID)
         Else
 
         End If

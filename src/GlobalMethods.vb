@@ -1055,11 +1055,11 @@ Public Module GlobalMethods
 
     Public Function FormatDateTimeFromString(dt As String, tm As String, suffix As String) As DateTime
         Dim retVal As String = String.Empty
-        Dim y, m, d, hr, mi, se, sf As String, dtm As Date?, newDt As Date?
+        Dim y, m, d, hr, mi, se As String, newDt As Date?
         y = String.Empty : m = String.Empty : d = String.Empty
         hr = String.Empty : mi = String.Empty : se = String.Empty
 
-        dtm = Nothing : newDt = Nothing : FormatDateTimeFromString = Nothing
+        newDt = Nothing : FormatDateTimeFromString = Nothing
         Dim sfx As String = String.Empty
 
         'Ex: 20181028
@@ -1103,10 +1103,10 @@ Public Module GlobalMethods
         End If
 
         If Not String.IsNullOrEmpty(y) AndAlso Not String.IsNullOrEmpty(hr) Then
-            ' Val and CDbl drop leading zeros, so a month of "05" and a day of "07" become "5" and
+            ' Val drops leading zeros, so a month of "05" and a day of "07" become "5" and
             ' "7". CDate reads the text in the current culture and throws an InvalidCastException
             ' for an impossible date, such as month 13.
-            retVal = CStr(CDbl(Val("" & m & "")).ToString & "/" & CDbl(Val("" & d & "")).ToString & "/" & y & " " & hr & ":" & mi & ":" & se & " " & sfx)
+            retVal = Val(m).ToString & "/" & Val(d).ToString & "/" & y & " " & hr & ":" & mi & ":" & se & " " & sfx
             newDt = CDate(retVal)
         End If
 
@@ -1130,7 +1130,7 @@ Public Module GlobalMethods
 
             ' Leading zeros are stripped the same way as in FormatDateTimeFromString. CDate below
             ' reads the result month first, in the current culture.
-            retVal = CDbl(Val("" & month & "")).ToString & "/" & CDbl(Val("" & day & "")).ToString & "/" & year
+            retVal = Val(month).ToString & "/" & Val(day).ToString & "/" & year
         Else
             Dim sd As String = d
 
@@ -1155,7 +1155,7 @@ Public Module GlobalMethods
             If doy = "00" Then
                 retVal = moy & "-" & yr
             Else
-                retVal = CDbl(Val("" & moy & "")).ToString & "/" & CDbl(Val("" & doy & "")).ToString & "/" & yr
+                retVal = Val(moy).ToString & "/" & Val(doy).ToString & "/" & yr
             End If
         End If
 
@@ -1167,9 +1167,9 @@ Public Module GlobalMethods
 
         ' YYYYMMDD is rearranged into MM/DD/YYYY text, with leading zeros kept and no validation.
         ' Input shorter than eight characters makes Substring throw.
-        yr = d.Substring(0, 4) & ""
-        moy = d.Substring(4, 2) & ""
-        doy = d.Substring(6, 2) & ""
+        yr = d.Substring(0, 4)
+        moy = d.Substring(4, 2)
+        doy = d.Substring(6, 2)
 
 
         retVal = moy & "/" & doy & "/" & yr
@@ -1303,7 +1303,7 @@ Public Module GlobalMethods
 
 
         ' An ImageID of 0 or below counts as no image, the same as finding no row at all.
-        ImageExists = IIf(i > 0, True, False)
+        ImageExists = i > 0
 
         cmd.Dispose()
 
